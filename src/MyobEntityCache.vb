@@ -442,8 +442,8 @@ Public Class MyobEntityCacheIndexAccount
             ' Stops as soon as a page yields a match, so later pages stay unfetched until a
             ' code not yet seen asks for them.
             Do While ((retval Is Nothing) And (Not _FetchedLastPage))
-                Dim dummy As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Account) = FetchNextPage()
-                retval = dummy.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+                Dim entities As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Account) = FetchNextPage()
+                retval = entities.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
             Loop
         End If
 
@@ -481,9 +481,9 @@ Public Class MyobEntityCacheIndexAccount
             ' the same $skip on the next lookup.
             _currentPage += 1
 
-            Dim dummy As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Account) = result.Items.ToList()
-            _entityCache.AddRange(dummy.ConvertAll(Of BaseEntity)(AddressOf ConvertAccountToBaseEntity))
-            Return dummy
+            Dim items As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Account) = result.Items.ToList()
+            _entityCache.AddRange(items.ConvertAll(Of BaseEntity)(AddressOf ConvertAccountToBaseEntity))
+            Return items
         Catch ex As Exception
             ' Callers get a plain Exception whose message starts with ERRMYOB001 and names the
             ' entity type.
@@ -525,8 +525,8 @@ Public Class MyobEntityCacheIndexCategory
 
         If (retval Is Nothing) Then
             Do While ((retval Is Nothing) And (Not _FetchedLastPage))
-                Dim dummy As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Category) = FetchNextPage()
-                retval = dummy.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+                Dim entities As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Category) = FetchNextPage()
+                retval = entities.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
             Loop
         End If
 
@@ -558,9 +558,9 @@ Public Class MyobEntityCacheIndexCategory
             ' same $skip.
             _currentPage += 1
 
-            Dim dummy As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Category) = result.Items.ToList()
-            _entityCache.AddRange(dummy.ConvertAll(Of BaseEntity)(AddressOf ConvertCategoryToBaseEntity))
-            Return dummy
+            Dim items As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Category) = result.Items.ToList()
+            _entityCache.AddRange(items.ConvertAll(Of BaseEntity)(AddressOf ConvertCategoryToBaseEntity))
+            Return items
         Catch ex As Exception
             Dim ErrCheck As String = String.Format("ERRMYOB001::MYOB FETCH DATA::Retrieving validation MYOB Category data has failed. {0}.", ex.InnerException)
             Throw New Exception(ErrCheck)
@@ -600,8 +600,8 @@ Public Class MyobEntityCacheIndexCustomer
 
         If (retval Is Nothing) Then
             Do While ((retval Is Nothing) And (Not _FetchedLastPage))
-                Dim dummy As List(Of MYOB.AccountRight.SDK.Contracts.Version2.Contact.Customer) = FetchNextPage()
-                retval = dummy.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+                Dim entities As List(Of MYOB.AccountRight.SDK.Contracts.Version2.Contact.Customer) = FetchNextPage()
+                retval = entities.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
             Loop
         End If
 
@@ -634,9 +634,9 @@ Public Class MyobEntityCacheIndexCustomer
             ' same $skip.
             _currentPage += 1
 
-            Dim dummy As List(Of MYOB.AccountRight.SDK.Contracts.Version2.Contact.Customer) = result.Items.ToList()
-            _entityCache.AddRange(dummy.ConvertAll(Of BaseEntity)(AddressOf ConvertCustomerToBaseEntity))
-            Return dummy
+            Dim items As List(Of MYOB.AccountRight.SDK.Contracts.Version2.Contact.Customer) = result.Items.ToList()
+            _entityCache.AddRange(items.ConvertAll(Of BaseEntity)(AddressOf ConvertCustomerToBaseEntity))
+            Return items
         Catch ex As Exception
             Dim ErrCheck As String = String.Format("ERRMYOB001::MYOB FETCH DATA::Retrieving validation MYOB Customer data has failed. {0}.", ex.InnerException)
             Throw New Exception(ErrCheck)
