@@ -435,7 +435,7 @@ Public Class MyobEntityCacheIndexAccount
         If (_FetchedFirstPage) Then
             ' Every entry added by this class is an Account, so the cast holds. With duplicate
             ' DisplayIDs, the first one in page order is returned.
-            retval = _entityCache.Where(Function(x) CType(x, MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Account).DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+            retval = _entityCache.Where(Function(x) CType(x, MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Account).DisplayID = Code).FirstOrDefault()
         End If
 
         If (retval Is Nothing) Then
@@ -443,7 +443,7 @@ Public Class MyobEntityCacheIndexAccount
             ' code not yet seen asks for them.
             Do While ((retval Is Nothing) And (Not _FetchedLastPage))
                 Dim entities As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Account) = FetchNextPage()
-                retval = entities.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+                retval = entities.Where(Function(x) x.DisplayID = Code).FirstOrDefault()
             Loop
         End If
 
@@ -520,13 +520,13 @@ Public Class MyobEntityCacheIndexCategory
 
         If (_FetchedFirstPage) Then
             ' The cache holds only Category entries, so the cast holds.
-            retval = _entityCache.Where(Function(x) CType(x, MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Category).DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+            retval = _entityCache.Where(Function(x) CType(x, MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Category).DisplayID = Code).FirstOrDefault()
         End If
 
         If (retval Is Nothing) Then
             Do While ((retval Is Nothing) And (Not _FetchedLastPage))
                 Dim entities As List(Of MYOB.AccountRight.SDK.Contracts.Version2.GeneralLedger.Category) = FetchNextPage()
-                retval = entities.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+                retval = entities.Where(Function(x) x.DisplayID = Code).FirstOrDefault()
             Loop
         End If
 
@@ -595,13 +595,13 @@ Public Class MyobEntityCacheIndexCustomer
 
         If (_FetchedFirstPage) Then
             ' The cache holds only Customer entries, so the cast holds.
-            retval = _entityCache.Where(Function(x) CType(x, MYOB.AccountRight.SDK.Contracts.Version2.Contact.Customer).DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+            retval = _entityCache.Where(Function(x) CType(x, MYOB.AccountRight.SDK.Contracts.Version2.Contact.Customer).DisplayID = Code).FirstOrDefault()
         End If
 
         If (retval Is Nothing) Then
             Do While ((retval Is Nothing) And (Not _FetchedLastPage))
                 Dim entities As List(Of MYOB.AccountRight.SDK.Contracts.Version2.Contact.Customer) = FetchNextPage()
-                retval = entities.Where(Function(x) x.DisplayID = Code).Select(Function(x) x).FirstOrDefault()
+                retval = entities.Where(Function(x) x.DisplayID = Code).FirstOrDefault()
             Loop
         End If
 
