@@ -48,7 +48,7 @@ Select currentEntity).FirstOrDefault()
 
             Dim filterQuery As String
             If _Index.Equals(String.Empty) Then
-                ' With 100 records per page and _currentPage at 2, this skips 200 records.
+                ' With 600 records per page and _currentPage at 2, this skips 1200 records.
                 filterQuery = $"$top={_recordsPerPage}&$skip={_recordsPerPage * _currentPage}"
             Else
                 filterQuery = $"$filter=startswith(DisplayID,'{_Index}') eq true&$top={_recordsPerPage}&$skip={_recordsPerPage * _currentPage}"

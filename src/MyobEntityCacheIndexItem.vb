@@ -56,7 +56,6 @@ Where CType(currentEntity, Inventory.Item).Number = Code Select currentEntity).F
             Dim pagedItems As PagedCollection(Of Inventory.Item)
             pagedItems = New ItemService(ConnectionProperties.Configuration, Nothing, ConnectionProperties.OAuthKeyService).GetRange(ConnectionProperties.CompanyFile, filterQuery, ConnectionProperties.CompanyFileCredentials, Nothing)
 
-            'Increment the global PageIndex
             _FetchedLastPage = (pagedItems.NextPageLink Is Nothing)
 
             ' Advanced only after the request succeeds, so a failed fetch is retried from the

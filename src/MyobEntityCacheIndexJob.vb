@@ -45,7 +45,7 @@ Public Class MyobEntityCacheIndexJob
         Try
             Dim filterQuery As String
             If _Index.Equals(String.Empty) Then
-                ' With 100 records per page and _currentPage at 3, this skips 300, counted
+                ' With 600 records per page and _currentPage at 3, this skips 1800, counted
                 ' after the filter is applied.
                 filterQuery = $"$filter=IsHeader eq false&$top={_recordsPerPage}&$skip={_recordsPerPage * _currentPage}"
             Else
@@ -56,7 +56,6 @@ Public Class MyobEntityCacheIndexJob
             Dim pagedItems As PagedCollection(Of GeneralLedger.Job)
             pagedItems = New JobService(ConnectionProperties.Configuration, Nothing, ConnectionProperties.OAuthKeyService).GetRange(ConnectionProperties.CompanyFile, filterQuery, ConnectionProperties.CompanyFileCredentials, Nothing)
 
-            'Increment the global PageIndex
             _FetchedLastPage = (pagedItems.NextPageLink Is Nothing)
 
             ' Advanced only after a successful fetch, so a failed request retries the same
