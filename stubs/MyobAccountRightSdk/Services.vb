@@ -48,10 +48,10 @@ Namespace MYOB.AccountRight.SDK.Services
         Private ReadOnly _route As String
         Private ReadOnly _client As HttpClient
 
-        ''' <param name="factory">The HttpClient to send with; Nothing takes a shared one.</param>
-        Protected Sub New(route As String, configuration As ApiConfiguration, factory As HttpClient, keyService As OAuthKeyService)
+        ''' <param name="client">The HttpClient to send with; Nothing takes a shared one.</param>
+        Protected Sub New(route As String, configuration As ApiConfiguration, client As HttpClient, keyService As OAuthKeyService)
             _route = route
-            _client = If(factory, SharedClient)
+            _client = If(client, SharedClient)
         End Sub
 
         ''' <summary>
